@@ -1,10 +1,12 @@
 #!/usr/bin/env bash
-# Builds the site and serves it on http://127.0.0.1:$PORT (default 8080): nginx in front, every
-# request handed to Mono's FastCGI server over a unix socket. Ending this script ends both.
+# Builds the site, installs jQuery from npm and serves it on http://127.0.0.1:$PORT (default 8080):
+# nginx in front serves jQuery and hands every other request to Mono's FastCGI server over a unix
+# socket. Ending this script ends both.
 set -euo pipefail
 cd "$(dirname "$0")"
 port=${PORT:-8080}
 dotnet build src
+npm ci --no-audit --no-fund
 mkdir -p .run
 rm -f .run/mono.sock
 cat > .run/nginx.conf <<CONF
@@ -18,6 +20,10 @@ http {
     server {
         listen 127.0.0.1:$port;
         root src;
+        location = /App_JScript/jquery-1.9.1.min.js {
+            types { application/javascript js; }
+            alias node_modules/jquery/jquery.min.js;
+        }
         location / {
             include /etc/nginx/fastcgi_params;
             fastcgi_param SCRIPT_FILENAME \$document_root\$fastcgi_script_name;

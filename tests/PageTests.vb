@@ -64,4 +64,18 @@ Public Class PageTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub LinkedFiles_AreServedWithFittingTypes()
+        Dim page = GetPage()
+        Dim pageUri As New Uri(client.BaseAddress, SiteFixture.PagePath)
+        Dim types As New Dictionary(Of String, String) From {{"css", "text/css"}, {"png", "image/png"}, {"js", "javascript"}}
+        Dim links = Regex.Matches(page, "(?:href|src)=""([^""]+\.(css|png|js))""")
+        Assert.Equal(4, links.Count)
+        For Each link As Match In links
+            Dim response = client.GetAsync(New Uri(pageUri, link.Groups(1).Value)).Result
+            Assert.Equal(HttpStatusCode.OK, response.StatusCode)
+            Assert.Contains(types(link.Groups(2).Value), response.Content.Headers.ContentType.MediaType)
+        Next
+    End Sub
+
 End Class
