@@ -17,7 +17,7 @@ Namespace ASP
         ''' application domain.
         ''' </summary>
         Private Shared initialized As Boolean
-        Private Shared fileDependencies As Object
+        Private Shared wrappedFileDependencies As Object
 
         Public Sub New()
             Me.AppRelativeVirtualPath = "~/selfdestruct/tlserror.aspx"
@@ -27,7 +27,7 @@ Namespace ASP
                 dependencies(1) = "~/selfdestruct/tlserror.aspx.vb"
                 ' The page's .aspx and .vb files are listed here so that changing either one
                 ' invalidates the built page.
-                fileDependencies = GetWrappedFileDependencies(dependencies)
+                wrappedFileDependencies = GetWrappedFileDependencies(dependencies)
                 initialized = True
             End If
         End Sub
@@ -295,7 +295,7 @@ Namespace ASP
             ' registered afterwards.
             MyBase.FrameworkInitialize()
             BuildControlTree(Me)
-            AddWrappedFileDependencies(fileDependencies)
+            AddWrappedFileDependencies(wrappedFileDependencies)
             ' This turns on request validation for form, query string and cookie values. Input
             ' that looks like markup raises HttpRequestValidationException when it is read.
             Request.ValidateInput()
