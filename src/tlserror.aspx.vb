@@ -45,8 +45,7 @@ Namespace ASP
         Private Function BuildHtmlStartLiteral() As LiteralControl
             ' This opens the html element. The matching close tag is only written by
             ' BuildHtmlEndLiteral.
-            Dim literal As New LiteralControl(vbCrLf & vbCrLf & vbCrLf & "<html xmlns=""http://www.w3.org/1999/xhtml"">" & vbCrLf)
-            Return literal
+            Return New LiteralControl(vbCrLf & vbCrLf & vbCrLf & "<html xmlns=""http://www.w3.org/1999/xhtml"">" & vbCrLf)
         End Function
 
         Private Function BuildStylesheetLink() As HtmlLink
@@ -62,13 +61,11 @@ Namespace ASP
         Private Function BuildScriptLiteral() As LiteralControl
             ' This src is plain text inside a literal, so unlike the ~ paths it is sent to the
             ' browser exactly as written.
-            Dim literal As New LiteralControl(vbCrLf & "        <script type=""text/javascript"" src=""/App_JScript/jquery-1.9.1.min.js""></script>" & vbCrLf & "    ")
-            Return literal
+            Return New LiteralControl(vbCrLf & "        <script type=""text/javascript"" src=""/App_JScript/jquery-1.9.1.min.js""></script>" & vbCrLf & "    ")
         End Function
 
         Private Function BuildTitleTextLiteral() As LiteralControl
-            Dim literal As New LiteralControl("Passwordstate")
-            Return literal
+            Return New LiteralControl("Passwordstate")
         End Function
 
         Private Function BuildTitle() As HtmlTitle
@@ -91,7 +88,7 @@ Namespace ASP
         Private Function BuildStyleLiteral() As LiteralControl
             ' Layout numbers: the header is 57px and #content starts at top 59px, leaving a 2px
             ' gap. The bottom 40px of the window is kept clear of content.
-            Dim literal As New LiteralControl(vbCrLf &
+            Return New LiteralControl(vbCrLf &
                 "   <style type=""text/css"">" & vbCrLf &
                 "        html, body, form " & vbCrLf &
                 "        {" & vbCrLf &
@@ -124,7 +121,6 @@ Namespace ASP
                 "        overflow: none;" & vbCrLf &
                 "        }    " & vbCrLf &
                 " </style>" & vbCrLf)
-            Return literal
         End Function
 
         Private Function BuildHead() As HtmlHead
@@ -151,14 +147,13 @@ Namespace ASP
         End Function
 
         Private Function BuildBodyStartLiteral() As LiteralControl
-            Dim literal As New LiteralControl(vbCrLf & "<body>" & vbCrLf & "    ")
-            Return literal
+            Return New LiteralControl(vbCrLf & "<body>" & vbCrLf & "    ")
         End Function
 
         Private Function BuildHeaderStartLiteral() As LiteralControl
             ' This opens the PageBackground and wrapper divs, the header, and a table cell that is
             ' left open. The logo goes inside that cell.
-            Dim literal As New LiteralControl(vbCrLf &
+            Return New LiteralControl(vbCrLf &
                 "        <div style=""height: 100%;"" class=""PageBackground"">" & vbCrLf &
                 "        <div id=""wrapper"">" & vbCrLf &
                 "            <!-- Header -->" & vbCrLf &
@@ -167,7 +162,6 @@ Namespace ASP
                 "                    <tr>" & vbCrLf &
                 "                        <td id=""logoTD"" style=""padding-top: 3px;  vertical-align: bottom; width: 192px;"">" & vbCrLf &
                 "                            ")
-            Return literal
         End Function
 
         Private Function BuildPasswordstateLogo() As HtmlImage
@@ -183,7 +177,7 @@ Namespace ASP
         Private Function BuildContentStartLiteral() As LiteralControl
             ' This closes the logo cell and the table, then opens #content, #pageContainer and the
             ' title div. All of these are closed by BuildMessageLiteral.
-            Dim literal As New LiteralControl(vbCrLf &
+            Return New LiteralControl(vbCrLf &
                 "                        </td>" & vbCrLf &
                 "                    </tr>" & vbCrLf &
                 "                </table>" & vbCrLf &
@@ -197,7 +191,6 @@ Namespace ASP
                 "                <div id=""pageContainer"" class=""pageContainer"" style=""height: 100%; padding-top: 15px;"">" & vbCrLf &
                 vbCrLf &
                 "                        <div class=""title"">")
-            Return literal
         End Function
 
         Private Function BuildImage2() As Image
@@ -215,7 +208,7 @@ Namespace ASP
         Private Function BuildMessageLiteral() As LiteralControl
             ' The leading </div> ends the title div. The four later </div> tags close
             ' pageContainer, content, wrapper and the PageBackground div, in that order.
-            Dim literal As New LiteralControl(
+            Return New LiteralControl(
                 "&nbsp;TLS 1.2 Error Has Occurred</div>                        " & vbCrLf &
                 "                        <div class=""line"" style=""width: 100%; margin-top: -5px; padding-bottom: 0px;""></div> " & vbCrLf &
                 "                        <br />" & vbCrLf &
@@ -235,7 +228,6 @@ Namespace ASP
                 "        </div>" & vbCrLf &
                 "    </div>" & vbCrLf &
                 "    ")
-            Return literal
         End Function
 
         Private Function BuildForm1() As HtmlForm
@@ -263,8 +255,7 @@ Namespace ASP
         End Function
 
         Private Function BuildHtmlEndLiteral() As LiteralControl
-            Dim literal As New LiteralControl(vbCrLf & "</body>" & vbCrLf & "</html>" & vbCrLf)
-            Return literal
+            Return New LiteralControl(vbCrLf & "</body>" & vbCrLf & "</html>" & vbCrLf)
         End Function
 
         Private Sub BuildControlTree(ctrl As selfdestruct_tlserror_aspx)
